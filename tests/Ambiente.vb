@@ -38,7 +38,6 @@ Public Module Ambiente
     ''' delivery site, the gateway and its users COMANDA and GERAL.
     ''' </summary>
     Public Sub Configurar(Optional byMultiSession As Integer = 1)
-        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("pt-BR")
         For Each vTabela As DataRow In glBanco.Consultar("SELECT name FROM sqlite_master WHERE type = 'table'", "").Rows
             glBanco.Executar("DELETE FROM " & vTabela(0))
         Next

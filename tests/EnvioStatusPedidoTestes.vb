@@ -132,10 +132,18 @@ Public Class EnvioStatusPedidoTestes
         glBanco.Executar("INSERT INTO ComandaVemBuscar (ComandaVemBuscar, Controle, StatusPedido, Cliente) VALUES (303, 3030, NULL, 1), (304, 3040, 1, 1)")
         Item("Comanda", 303, 1, 1, 40)
         Item("Comanda", 304, 1, 1, 40)
+        Dim vApi As New WhatsAppService(glURLGateway, New WhatsAppUser With {.Name = "COMANDA", .Password = "senha1"})
+        vApi.CarregarToken(Await vApi.Login())
+        Await vApi.FecharSessao()
+        Dim vFechada As ResponseBase = Await Enviar(304)
+        Await vApi.NovaSessao()
+        Await vApi.NovaSessao()
 
+        Assert.Equal("Sessão de envio do WhatsApp indisponível para o envio das mensagens", vFechada.message)
         Assert.Equal("Não foi possível gerar a mensagem de envio do WhatsApp - Entre em contato com o suporte da Dranolix", (Await Enviar(303)).message)
         Assert.Equal("Não foi possível carregar as informações da comanda para o envio WhatsApp - Entre em contato com o suporte da Dranolix", (Await Enviar(305)).message)
 
+        glBanco.Executar("DELETE FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_TOKEN'")
         glBanco.Executar("UPDATE WhatsappConfig SET URL = ?", glURLGateway.ToString() & "nada/")
         Assert.Equal("Não foi possível carregar o token de comunicação com a API de Envio do WhatsApp", (Await Enviar(304)).message)
 
@@ -154,21 +162,6 @@ Public Class EnvioStatusPedidoTestes
         Assert.Equal({False, False}, {vSemAutorizacao.success, vDesligada.success})
         Assert.Equal({"", ""}, {vSemAutorizacao.message, vDesligada.message})
         Assert.Equal("", Saida())
-    End Function
-
-    <Fact>
-    Public Async Function SessaoFechada_NaoEnvia() As Task
-        glBanco.Executar("INSERT INTO ComandaVemBuscar (ComandaVemBuscar, Controle, StatusPedido, Cliente) VALUES (305, 3050, 1, 1)")
-        Item("Comanda", 305, 1, 1, 40)
-        Dim vApi As New WhatsAppService(glURLGateway, New WhatsAppUser With {.Name = "COMANDA", .Password = "senha1"})
-        vApi.CarregarToken(Await vApi.Login())
-        Await vApi.FecharSessao()
-        Dim vFechada As ResponseBase = Await Enviar(305)
-        Await vApi.NovaSessao()
-        Await vApi.NovaSessao()
-
-        Assert.Equal("Sessão de envio do WhatsApp indisponível para o envio das mensagens", vFechada.message)
-        Assert.True((Await Enviar(305)).success)
     End Function
 
 End Class

@@ -33,7 +33,7 @@ Public Class ServicoDados
     ''' Serves the database at http://127.0.0.1:byPorta/Servico.svc: Mono's listener tells paths by
     ''' letter case, so the endpoint takes the whole port and any address.
     ''' </summary>
-    Public Shared Function Iniciar(byBanco As BancoDados, byPorta As Integer) As ServiceHost
+    Public Shared Sub Iniciar(byBanco As BancoDados, byPorta As Integer)
         Dim vHost As New ServiceHost(New ServicoDados(byBanco))
         Dim vBinding As New BasicHttpBinding With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue}
         vHost.AddServiceEndpoint(GetType(IServico), vBinding, "http://127.0.0.1:" & byPorta & "/")
@@ -41,8 +41,7 @@ Public Class ServicoDados
         For Each vDispatcher As Dispatcher.ChannelDispatcher In vHost.ChannelDispatchers
             vDispatcher.Endpoints(0).AddressFilter = New Dispatcher.MatchAllMessageFilter()
         Next
-        Return vHost
-    End Function
+    End Sub
     '-------------------------------------------------------------------------------------------------------------------
     Public Function OpenClient(byUsuario As String, bySenha As String, byEmpresa As Integer, byGuid As Guid, byFonte As String, byTabela As String, byBase As String, byOpcao As Integer) As Byte() Implements IServico.OpenClient
         Dim vDataSet As New DataSet("Dados")
