@@ -162,7 +162,7 @@ Public Class FuncaoGetDate
     Inherits SqliteFunction
 
     Public Overrides Function Invoke(byArgumentos As Object()) As Object
-        Return Now.ToString("yyyy-MM-dd HH:mm:ss")
+        Return Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
 End Class
 
