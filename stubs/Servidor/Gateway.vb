@@ -76,7 +76,7 @@ Public Class Gateway
         End SyncLock
 
         SyncLock fSessoes
-            Dim vStatus As EWhatsAppStatus = EWhatsAppStatus.CONNECTED
+            Dim vStatus As EWhatsAppStatus
             If Not fSessoes.TryGetValue(vNome, vStatus) Then vStatus = EWhatsAppStatus.CONNECTED
 
             Select Case byRota
