@@ -37,14 +37,14 @@ Public Module Ambiente
     ''' Empties every table and the outbox, then writes the settings: API on, the PIX key, the
     ''' delivery site, the gateway and its users COMANDA and GERAL.
     ''' </summary>
-    Public Sub Configurar(Optional byMultiSession As Integer = 1)
+    Public Sub Configurar()
         For Each vTabela As DataRow In glBanco.Consultar("SELECT name FROM sqlite_master WHERE type = 'table'", "").Rows
             glBanco.Executar("DELETE FROM " & vTabela(0))
         Next
         File.Delete(glBanco.CaixaDeSaida)
         glBanco.Executar("INSERT INTO ComandaConfig (Operador, Chave, Dado) VALUES (0, ?, ?), (0, ?, ?)", "PC_utilizar_API_WhatsApp", "1", "PC_chavePixEnvioMensagemWhats", PIX)
         glBanco.Executar("INSERT INTO DeliveryConfig (Chave, Dado) VALUES (?, ?)", "DeliveryLinkSite", "https://delivery.loja.com.br")
-        glBanco.Executar("INSERT INTO WhatsappConfig (URL, MultiSession) VALUES (?, ?)", glURLGateway.ToString(), byMultiSession)
+        glBanco.Executar("INSERT INTO WhatsappConfig (URL, MultiSession) VALUES (?, 1)", glURLGateway.ToString())
         glBanco.Executar("INSERT INTO WhatsappUsers (UserID, Nome, Senha, Admin) VALUES (?, ?, ?, 0), (?, ?, ?, 0)",
                          Guid.NewGuid(), "COMANDA", "senha1", Guid.NewGuid(), "GERAL", "senha2")
     End Sub
