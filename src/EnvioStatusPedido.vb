@@ -123,7 +123,7 @@ Public Class EnvioStatusPedido
                         CASE WHEN Tele.Endereco = 0 THEN 1 ELSE 0 END AS TipoEntrega, 
                         Tele.Origem,
                         Tele.MotivoRecusa, 
-                        SUBSTRING(Tele.Nome, 1, CHARINDEX(' ', Tele.Nome, 1)) AS Nome, 
+                        SUBSTRING(Tele.Nome, 1, CHARINDEX(' ', Tele.Nome + ' ', 1)) AS Nome, 
                         (SELECT TOP 1 ('(' + Contato.DDD + ') ' + Fone) FROM Contato WHERE OrigemTabela = 'Forcli' AND Fone NOT LIKE '' AND OrigemCodigo = ISNULL(Forcli.Codigo, 0) ORDER BY DataAlt DESC) AS Fone, 
                         ISNULL((CASE Tele.Endereco WHEN 0 THEN
 	                        Forcli.Endereco + ', ' + Forcli.NumeroEndereco + ' - ' + Forcli.Bairro + 
@@ -154,7 +154,7 @@ Public Class EnvioStatusPedido
                             ISNULL(TeleOpt.Retirar, 0) AS TipoEntrega, 
                             Tele.Origem, 
                             Tele.MotivoRecusa, 
-                            SUBSTRING(Tele.Nome, 1, CHARINDEX(' ', Tele.Nome, 1)) AS Nome, 
+                            SUBSTRING(Tele.Nome, 1, CHARINDEX(' ', Tele.Nome + ' ', 1)) AS Nome, 
                             ISNULL(Forcli.Fone, '') AS Fone, 
                             ISNULL((CASE Tele.Endereco WHEN 0 THEN
 	                            Forcli.Endereco + ', ' + Forcli.NumeroEndereco + ' - ' + Forcli.Bairro + 
@@ -190,7 +190,7 @@ Public Class EnvioStatusPedido
                         1 AS TipoEntrega, 
                         0 AS Origem, 
                         '' AS MotivoRecusa, 
-                        SUBSTRING(Buscar.Nome, 1, CHARINDEX(' ', Buscar.Nome, 1)) AS Nome, 
+                        SUBSTRING(Buscar.Nome, 1, CHARINDEX(' ', Buscar.Nome + ' ', 1)) AS Nome, 
                         ISNULL(Forcli.Fone, '') AS Fone, 
 					    '' AS Endereco, 
                         '' AS FormaPgto, 
@@ -842,7 +842,7 @@ Public Class EnvioStatusPedido
         ' +55 is prefixed, so stored numbers must be national numbers with area code and without a
         ' country code.
         Dim ClnMsg As New WhatsAppMessage() With {.Number = "+55" & byFone,
-                                                  .Text = byMensagem.Replace(QUEBRAR_LINHA_WHATSAPP, Chr(13) & Chr(10))}
+                                                  .Text = byMensagem.Replace(QUEBRAR_LINHA_WHATSAPP, Chr(13) & Chr(10)).Replace("%2b", "+")}
 
         Dim RB As ResponseBase = Await Api.EnviarMensagem(ClnMsg)
 

@@ -51,7 +51,7 @@ Module Service
     Public Function ExclusaoService(byTabela As String, byWhere As String, Optional byBase As String = DB_GERAL) As Boolean
         Dim blSucessso As Boolean = True
 
-        If Not ExecuteService(String.Format("EXEC GERAL.dbo.Exclusao '{0}', '{1}', '{2}', {3}", byBase, byTabela, byWhere, glCommander.Usuario), byBase, Guid.NewGuid) Then blSucessso = False
+        If Not ExecuteService(String.Format("EXEC GERAL.dbo.Exclusao '{0}', '{1}', '{2}', {3}", byBase, byTabela, byWhere.Replace("'", "''"), glCommander.Usuario), byBase, Guid.NewGuid) Then blSucessso = False
 
         Return blSucessso
     End Function
@@ -80,6 +80,7 @@ Module Service
                 ob.SendTimeout = New TimeSpan(0, 0, byTimeOut)
                 Dim glServicoUtileria = New DranolixServico.ServicoClient(ob, New System.ServiceModel.EndpointAddress(glCommander.URL & "/servico.svc"))
                 data = glServicoUtileria.OpenClient(GlUsr, GlPwd, 0, Guid.NewGuid, source, table, database, 0)
+                glServicoUtileria.Close()
             Else
                 data = glServico.OpenClient(GlUsr, GlPwd, 0, Guid.NewGuid, source, table, database, 0)
             End If

@@ -101,7 +101,7 @@ Public Class EnvioStatusPedidoTestes
 
         Assert.True((Await Enviar(301)).success)
         Dim vSaida As String = Saida()
-        Assert.Contains("🔔 Olá" & vbCrLf, vSaida)
+        Assert.Contains("🔔 Olá, Bruno!" & vbCrLf, vSaida)
         Assert.Contains("*está aguardando sua retirada!*", vSaida)
         Assert.Contains("💵 *Total produtos:* R$ 8,00" & vbCrLf & SEPARADOR & vbCrLf & vbCrLf & StrDup(40, "="), vSaida)
     End Function
