@@ -27,8 +27,8 @@ Public Class EnvioStatusPedidoTestes
                          byNum * 10 + byProduto, byNum, byProduto, byQuantidade, byValor, byObs)
     End Sub
 
-    Private Async Function Enviar(byNum As Double) As Task(Of ResponseBase)
-        Return Await New EnvioStatusPedido(byNum, NovoCommander()).EnviarMensagem()
+    Private Function Enviar(byNum As Double) As Task(Of ResponseBase)
+        Return New EnvioStatusPedido(byNum, NovoCommander()).EnviarMensagem()
     End Function
 
     <Fact>
