@@ -477,7 +477,7 @@ Public Class EnvioStatusPedido
             End If
         End If
 
-        If Not Convert.ToDouble(fComanda.GetSetValorCondPgto) = 0 Then
+        If Not fComanda.GetSetValorCondPgto = 0 Then
             blnTotal = True
             vMensagemHeader &= Icon_Desconto
             ' The sign selects the label. A negative value is printed with its minus sign, e.g.
@@ -490,7 +490,7 @@ Public Class EnvioStatusPedido
             vMensagemHeader &= "R$ " & Format(fComanda.GetSetValorCondPgto(), "###,###,##0.00") & QUEBRAR_LINHA_WHATSAPP
         End If
 
-        If Not Convert.ToDouble(fComanda.GetSetValorValeCredito) = 0 Then
+        If Not fComanda.GetSetValorValeCredito = 0 Then
             blnTotal = True
             vMensagemHeader &= Icon_Desconto
             vMensagemHeader &= " *Vale:* " & fComanda.GetSetValorValeCredito.ToMoneyFormat() & QUEBRAR_LINHA_WHATSAPP
@@ -748,10 +748,8 @@ Public Class EnvioStatusPedido
 
         OpenService(rTemp, sSql, "ComandaTeleEntrega", "GERAL", 0, True)
 
-        RetornaComandaComandaTeleEntregaComandaVemBuscar = New ComandaTipo With {.TeleEntrega = rTemp.Fields("ComandaTeleEntrega"),
-                                                                                 .VemBuscar = rTemp.Fields("ComandaVemBuscar")}
-
-        Return RetornaComandaComandaTeleEntregaComandaVemBuscar
+        Return New ComandaTipo With {.TeleEntrega = rTemp.Fields("ComandaTeleEntrega"),
+                                     .VemBuscar = rTemp.Fields("ComandaVemBuscar")}
 
     End Function
 
@@ -844,9 +842,7 @@ Public Class EnvioStatusPedido
         Dim ClnMsg As New WhatsAppMessage() With {.Number = "+55" & byFone,
                                                   .Text = byMensagem.Replace(QUEBRAR_LINHA_WHATSAPP, Chr(13) & Chr(10)).Replace("%2b", "+")}
 
-        Dim RB As ResponseBase = Await Api.EnviarMensagem(ClnMsg)
-
-        Return RB
+        Return Await Api.EnviarMensagem(ClnMsg)
 
     End Function
 
