@@ -49,11 +49,11 @@ Module Service
     Public Property GlPwd As String = "<SERVICE_PASSWORD>"
 
     Public Function ExclusaoService(byTabela As String, byWhere As String, Optional byBase As String = DB_GERAL) As Boolean
-        Dim blSucessso As Boolean = True
+        Dim blSucesso As Boolean = True
 
-        If Not ExecuteService(String.Format("EXEC GERAL.dbo.Exclusao '{0}', '{1}', '{2}', {3}", byBase, byTabela, byWhere.Replace("'", "''"), glCommander.Usuario), byBase, Guid.NewGuid) Then blSucessso = False
+        If Not ExecuteService(String.Format("EXEC GERAL.dbo.Exclusao '{0}', '{1}', '{2}', {3}", byBase, byTabela, byWhere.Replace("'", "''"), glCommander.Usuario), byBase, Guid.NewGuid) Then blSucesso = False
 
-        Return blSucessso
+        Return blSucesso
     End Function
 
     Public Function ExecuteService(source As String, database As String, guid As Guid) As Boolean
@@ -78,9 +78,9 @@ Module Service
                 Dim ob As New System.ServiceModel.BasicHttpBinding With {.MaxReceivedMessageSize = Integer.MaxValue, .MaxBufferSize = Integer.MaxValue}
                 ob.ReaderQuotas.MaxArrayLength = Integer.MaxValue
                 ob.SendTimeout = New TimeSpan(0, 0, byTimeOut)
-                Dim glServicoUtileria = New DranolixServico.ServicoClient(ob, New System.ServiceModel.EndpointAddress(glCommander.URL & "/servico.svc"))
-                data = glServicoUtileria.OpenClient(GlUsr, GlPwd, 0, Guid.NewGuid, source, table, database, 0)
-                glServicoUtileria.Close()
+                Dim vServico = New DranolixServico.ServicoClient(ob, New System.ServiceModel.EndpointAddress(glCommander.URL & "/servico.svc"))
+                data = vServico.OpenClient(GlUsr, GlPwd, 0, Guid.NewGuid, source, table, database, 0)
+                vServico.Close()
             Else
                 data = glServico.OpenClient(GlUsr, GlPwd, 0, Guid.NewGuid, source, table, database, 0)
             End If
