@@ -27,9 +27,7 @@ Public Class EnvioStatusPedido
     Public ReadOnly Icon_Dinheiro_Voando As String = Char.ConvertFromUtf32(128184)
 
     ''' <summary>
-    ''' Line breaks are built as this escape and turned into CRLF only in EnvioAutomaticoAPI. The
-    ''' literal "%0A" strings elsewhere in the message are converted the same way, because the
-    ''' conversion is a plain text Replace.
+    ''' Line breaks are built as this escape and turned into CRLF only in EnvioAutomaticoAPI.
     ''' </summary>
     Private Const QUEBRAR_LINHA_WHATSAPP As String = "%0A"
 
@@ -471,7 +469,7 @@ Public Class EnvioStatusPedido
             blnTotal = True
             ' A zero fee is shown as GRÁTIS. FreteGratis is not consulted here.
             If fComanda.GetSetValorFrete() = 0 Then
-                vMensagemHeader &= Icon_Moto & " *Tele entrega:* GRÁTIS" & "%0A"
+                vMensagemHeader &= Icon_Moto & " *Tele entrega:* GRÁTIS" & QUEBRAR_LINHA_WHATSAPP
             Else
                 vMensagemHeader &= Icon_Moto & " *Tele entrega:* R$ " & Format(fComanda.GetSetValorFrete(), "###,###,##0.00") & QUEBRAR_LINHA_WHATSAPP
             End If
@@ -511,7 +509,7 @@ Public Class EnvioStatusPedido
 
         If fComanda.GetSetTipoEntrega() = TipoEntrega.TeleEntrega Then
 
-            vMensagemHeader &= QUEBRAR_LINHA_WHATSAPP & Icon_Local & " *Endereço de entrega* %0A"
+            vMensagemHeader &= QUEBRAR_LINHA_WHATSAPP & Icon_Local & " *Endereço de entrega* " & QUEBRAR_LINHA_WHATSAPP
             vMensagemHeader &= fComanda.GetSetEndereco & QUEBRAR_LINHA_WHATSAPP
 
         End If
@@ -526,7 +524,7 @@ Public Class EnvioStatusPedido
                 glDeliveryLinkSite &= "/"
             End If
 
-            vMensagemHeader &= QUEBRAR_LINHA_WHATSAPP & Icon_Celular & " Acompanhe seu pedido pelo link: %0A" & Icon_Apontar & " " & glDeliveryLinkSite
+            vMensagemHeader &= QUEBRAR_LINHA_WHATSAPP & Icon_Celular & " Acompanhe seu pedido pelo link: " & QUEBRAR_LINHA_WHATSAPP & Icon_Apontar & " " & glDeliveryLinkSite
             ' The path depends on the origin: delivery-site orders and other non-Touch orders use
             ' different pages of the same site.
             If fComanda.GetSetOrigemComanda() = OrigemPedido.ComandaDelivery Then
@@ -594,7 +592,7 @@ Public Class EnvioStatusPedido
                 ' header appears once, before the first non-flavour row. From there on the indent
                 ' is doubled.
                 If oAdicionalItem.GetSetIsSabor = False And blnFirst Then
-                    vMsnAdicional &= StrDup(vEspacoSabor, " ") & Icon_Estrela & " _Adicionais:_ " & "%0A"
+                    vMsnAdicional &= StrDup(vEspacoSabor, " ") & Icon_Estrela & " _Adicionais:_ " & QUEBRAR_LINHA_WHATSAPP
                     vEspacoSabor *= 2
                     blnFirst = False
                 End If
@@ -840,7 +838,7 @@ Public Class EnvioStatusPedido
         ' +55 is prefixed, so stored numbers must be national numbers with area code and without a
         ' country code.
         Dim ClnMsg As New WhatsAppMessage() With {.Number = "+55" & byFone,
-                                                  .Text = byMensagem.Replace(QUEBRAR_LINHA_WHATSAPP, Chr(13) & Chr(10)).Replace("%2b", "+")}
+                                                  .Text = byMensagem.Replace(QUEBRAR_LINHA_WHATSAPP, vbCrLf).Replace("%2b", "+")}
 
         Return Await Api.EnviarMensagem(ClnMsg)
 
