@@ -58,7 +58,7 @@ Public Class EnvioStatusPedido
         Dim rTemp As New CentralDranolix.Net.Recordset
 
         sSql = "SELECT Chave, Dado FROM ComandaConfig WHERE Operador = 0"
-        If OpenService(rTemp, sSql, "ComandaConfig", "GERAL", 0, True) = False Then Exit Sub
+        If OpenService(rTemp, sSql, "ComandaConfig", DB_GERAL, 0, True) = False Then Exit Sub
 
         Dim vConfig As New Dictionary(Of String, String)
 
@@ -85,7 +85,7 @@ Public Class EnvioStatusPedido
 
         'Carregar o Site de Delivery:
         sSql = "SELECT Chave, Dado FROM DeliveryConfig WHERE Chave <> 'BANNER' AND Chave <> 'Cidade'"
-        If OpenService(rTemp, sSql, "DeliveryConfig", "GERAL", 0, True) = False Then Exit Sub
+        If OpenService(rTemp, sSql, "DeliveryConfig", DB_GERAL, 0, True) = False Then Exit Sub
 
         vConfig.Clear()
         While rTemp.EOF = False
@@ -206,7 +206,7 @@ Public Class EnvioStatusPedido
 
             End If
 
-            If OpenService(rTemp, vSql, "Comanda", "GERAL", 0, False) = False Then
+            If OpenService(rTemp, vSql, "Comanda", DB_GERAL, 0, False) = False Then
                 Return False
 
             Else
@@ -266,7 +266,7 @@ Public Class EnvioStatusPedido
         'Verifica se token ainda é válido;
         Dim vToken As String = ""
         sSQL = "SELECT Dado FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_TOKEN'"
-        If OpenService(rTemp, sSQL, "ComandaConfig", "GERAL", 0, True) Then
+        If OpenService(rTemp, sSQL, "ComandaConfig", DB_GERAL, 0, True) Then
             If Not rTemp.EOF Then
 
                 Dim dtDataCapturaToken As Date
@@ -274,12 +274,12 @@ Public Class EnvioStatusPedido
 
                 sSQL = "SELECT Dado FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_DATE'"
 
-                If OpenService(rTemp, sSQL, "ComandaConfig", "GERAL", 0, True) Then
+                If OpenService(rTemp, sSQL, "ComandaConfig", DB_GERAL, 0, True) Then
                     If Not rTemp.EOF Then
                         dtDataCapturaToken = rTemp.Fields("Dado")
 
                         sSQL = "SELECT GETDATE() AS DataHora"
-                        If OpenService(rTemp, sSQL, "ComandaConfig", "GERAL", 0, True) Then
+                        If OpenService(rTemp, sSQL, "ComandaConfig", DB_GERAL, 0, True) Then
                             If Not rTemp.EOF Then
 
                                 ' Both sides use the database clock: the stored date comes from
@@ -317,8 +317,8 @@ Public Class EnvioStatusPedido
         rTemp.Add("Dado", byToken, CentralDranolix.Net.Recordset.TP.tpCharacter)
         rTemp.Add("Chave", "API_WHATSAPP_TOKEN", CentralDranolix.Net.Recordset.TP.tpCharacter)
         glCommander.AtribuirDataOperador(rTemp)
-        ExecuteService("DELETE FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_TOKEN'", "GERAL", Guid.NewGuid())
-        ExecuteService("INSERT INTO ComandaConfig " & rTemp.Insert(False), "GERAL", Guid.NewGuid())
+        ExecuteService("DELETE FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_TOKEN'", DB_GERAL, Guid.NewGuid())
+        ExecuteService("INSERT INTO ComandaConfig " & rTemp.Insert(False), DB_GERAL, Guid.NewGuid())
 
         'Grava Data
         rTemp.Clear()
@@ -328,8 +328,8 @@ Public Class EnvioStatusPedido
         rTemp.Add("Dado", "GETDATE()", CentralDranolix.Net.Recordset.TP.tpInteger)
         rTemp.Add("Chave", "API_WHATSAPP_DATE", CentralDranolix.Net.Recordset.TP.tpCharacter)
         glCommander.AtribuirDataOperador(rTemp)
-        ExecuteService("DELETE FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_DATE'", "GERAL", Guid.NewGuid())
-        ExecuteService("INSERT INTO ComandaConfig " & rTemp.Insert(False), "GERAL", Guid.NewGuid())
+        ExecuteService("DELETE FROM ComandaConfig WHERE Chave = 'API_WHATSAPP_DATE'", DB_GERAL, Guid.NewGuid())
+        ExecuteService("INSERT INTO ComandaConfig " & rTemp.Insert(False), DB_GERAL, Guid.NewGuid())
     End Sub
 
     ''' <summary>
@@ -342,7 +342,7 @@ Public Class EnvioStatusPedido
 
         'Verifica se esta configurado o WhatsAppAdmin
         vSql = "SELECT URL FROM WEBMESSAGES..WhatsappConfig"
-        If OpenService(rTemp, vSql, "WhatsappConfig", "GERAL", 0, False) = False Then
+        If OpenService(rTemp, vSql, "WhatsappConfig", DB_GERAL, 0, False) = False Then
             Return Nothing
 
         Else
@@ -366,14 +366,14 @@ Public Class EnvioStatusPedido
         Dim vSql As String
 
         vSql = "SELECT MultiSession FROM WEBMESSAGES..WhatsappConfig"
-        If OpenService(rTemp, vSql, "WhatsappConfig", "GERAL", 0, False) Then
+        If OpenService(rTemp, vSql, "WhatsappConfig", DB_GERAL, 0, False) Then
             If Not rTemp.EOF Then
 
                 Dim MultiSession As Boolean = rTemp.Fields("MultiSession")
 
                 vSql = String.Format("SELECT TOP 1 UserID, Nome, Senha FROM WEBMESSAGES..WhatsappUsers WHERE Nome = '{0}' AND Admin = 0",
                                      IIf(MultiSession, "COMANDA", "GERAL"))
-                If OpenService(rTemp, vSql, "WhatsappUsers", "GERAL", 0, False) Then
+                If OpenService(rTemp, vSql, "WhatsappUsers", DB_GERAL, 0, False) Then
                     If Not rTemp.EOF Then
 
                         ClnUser = New WhatsAppUser() With {.Id = rTemp.Fields("UserID"),
@@ -653,7 +653,7 @@ Public Class EnvioStatusPedido
         End If
 
         'Buscar a Comanda na tabela de recusada/cancelada ativa para somente depois buscar no histórico
-        If OpenService(rTemp, vFinalSql, "Comanda", "GERAL", 0, False) = False Then
+        If OpenService(rTemp, vFinalSql, "Comanda", DB_GERAL, 0, False) = False Then
             Return False
         End If
 
@@ -662,7 +662,7 @@ Public Class EnvioStatusPedido
         If rTemp.EOF() Then
 
             vFinalSql = vSql.Replace("[Comanda]", "[ComandaHistorico] AS Comanda")
-            If OpenService(rTemp, vFinalSql, "Comanda", "GERAL", 0, False) = False Then
+            If OpenService(rTemp, vFinalSql, "Comanda", DB_GERAL, 0, False) = False Then
                 Return False
             End If
 
@@ -706,7 +706,7 @@ Public Class EnvioStatusPedido
                 WHERE ControleComanda = {0} 
                 ORDER BY Item.Tipo DESC ", byControle)
 
-        OpenService(rTemp, sSql, "ComandaItemObservacao", "GERAL", 0, True)
+        OpenService(rTemp, sSql, "ComandaItemObservacao", DB_GERAL, 0, True)
 
         If rTemp.EOF Then
             Exit Function
@@ -744,7 +744,7 @@ Public Class EnvioStatusPedido
         sSql &= "Select @ComandaVemBuscar = ComandaVemBuscar from ComandaVemBuscar where ComandaVemBuscar = @Comanda "
         sSql &= "Select Isnull(@ComandaTeleEntrega, 0) As ComandaTeleEntrega, Isnull(@ComandaVemBuscar, 0) As ComandaVemBuscar "
 
-        OpenService(rTemp, sSql, "ComandaTeleEntrega", "GERAL", 0, True)
+        OpenService(rTemp, sSql, "ComandaTeleEntrega", DB_GERAL, 0, True)
 
         Return New ComandaTipo With {.TeleEntrega = rTemp.Fields("ComandaTeleEntrega"),
                                      .VemBuscar = rTemp.Fields("ComandaVemBuscar")}
@@ -758,7 +758,7 @@ Public Class EnvioStatusPedido
 
         Dim rTemp As New CentralDranolix.Net.Recordset
 
-        OpenService(rTemp, "select Origem from ComandaTeleEntrega where ComandaTeleEntrega = " & byComandaTeleEntrega, "ComandaTeleEntrega", "GERAL", 0, True)
+        OpenService(rTemp, "select Origem from ComandaTeleEntrega where ComandaTeleEntrega = " & byComandaTeleEntrega, "ComandaTeleEntrega", DB_GERAL, 0, True)
 
         If rTemp.EOF = False Then
             BuscaOrigemComandaTeleEntrega = rTemp.Fields("Origem")
