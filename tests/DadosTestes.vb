@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 2 to 4: what EnvioStatusPedido reads and writes through the data service.
+''' What EnvioStatusPedido reads and writes through the data service.
 ''' </summary>
 Public Class DadosTestes
 

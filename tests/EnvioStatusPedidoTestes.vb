@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 1: an order's status, from the database through the data service to the gateway's outbox.
+''' An order's status, from the database through the data service to the gateway's outbox.
 ''' </summary>
 Public Class EnvioStatusPedidoTestes
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 5 to 9: WhatsAppService against the gateway stand-in.
+''' WhatsAppService against the gateway stand-in.
 ''' </summary>
 Public Class GatewayTestes
 
